@@ -17,6 +17,7 @@ Friend NotInheritable Class SetAuthMode : Inherits CommandBase
 	Private Const DEFAULT_SITE As String = "Default Web Site"
 
 	Private DBOnly As Boolean
+	Private NoDB As Boolean
 	Private NewMode As AuthenticationMode
 	Private AppName As String
 	Private SiteName As String

@@ -21,6 +21,7 @@ Friend NotInheritable Class SetRepoPath : Inherits CommandBase
 
 		Dim repo = FileRepository.Load()
 		repo.RootPath = Path
+		repo.Save()
 		InfoFormat("File Repository Path set to '{0}'.", Path)
 
 	End Sub

@@ -31,6 +31,7 @@ Friend NotInheritable Class SetUserFlags : Inherits CommandBase
 		account.IsPasswordChangeRequired = clp.GetBool("required", account.IsPasswordChangeRequired)
 		' /license is parsed as a UserLicenseType value.
 		account.LicenseType = clp.GetEnum(Of UserLicenseType)("license", account.LicenseType)
+		account.Persist()
 
 		InfoFormat("User '{0}' updated.", Username)
 
