@@ -19,9 +19,6 @@ Friend MustInherit Class CommandBase : Inherits Command
 
 	End Sub
 
-	''' <summary>
-	''' The stored sign-in mode, Local where none is stored.
-	''' </summary>
 	Protected Shared Function GetAuthMode() As AuthenticationMode
 		Return SystemSetting.GetEnumValue("security.authentication.mode", AuthenticationMode.Local)
 	End Function

@@ -5,10 +5,7 @@ Imports System.IO
 
 Namespace Microsoft.Web.Administration
 
-	''' <summary>
-	''' Opens the applicationHost.config named by IIS_APPHOST_CONFIG (else the current folder's);
-	''' every file it opens is written at CommitChanges and not before.
-	''' </summary>
+	' Opens the applicationHost.config named by IIS_APPHOST_CONFIG (else the current folder's); every file it opens is written at CommitChanges and not before.
 	Public Class ServerManager : Implements IDisposable
 
 		Private ReadOnly Opened As New List(Of Configuration)
@@ -22,7 +19,7 @@ Namespace Microsoft.Web.Administration
 
 		Public ReadOnly Property Sites(name As String) As Site
 			Get
-				Dim element = Host.Document.Root.Element("system.applicationHost")?.Element("sites")?.Elements("site").FirstOrDefault(Function(e) e.@name = name)
+				Dim element = Host.Document...<site>.FirstOrDefault(Function(e) e.@name = name)
 				Return If(element Is Nothing, Nothing, New Site With {.Server = Me, .Element = element, .Folder = Path.GetDirectoryName(Host.FileName)})
 			End Get
 		End Property
@@ -51,7 +48,7 @@ Namespace Microsoft.Web.Administration
 
 		Public ReadOnly Property Applications(path As String) As Application
 			Get
-				Dim element = Me.Element.Elements("application").FirstOrDefault(Function(e) e.@path = path)
+				Dim element = Me.Element.<application>.FirstOrDefault(Function(e) e.@path = path)
 				Return If(element Is Nothing, Nothing, New Application With {.Site = Me, .Element = element})
 			End Get
 		End Property
@@ -63,11 +60,9 @@ Namespace Microsoft.Web.Administration
 		Friend Site As Site
 		Friend Element As XElement
 
-		''' <summary>
-		''' The web.config in the physical path of the application's "/" virtual directory.
-		''' </summary>
+		' The web.config in the physical path of the application's "/" virtual directory.
 		Public Function GetWebConfiguration() As Configuration
-			Dim directory = Element.Elements("virtualDirectory").First(Function(e) e.@path = "/")
+			Dim directory = Element.<virtualDirectory>.First(Function(e) e.@path = "/")
 			Return Site.Server.Open(Path.Combine(Site.Folder, directory.@physicalPath, "web.config"))
 		End Function
 
@@ -83,16 +78,14 @@ Namespace Microsoft.Web.Administration
 			Document = If(File.Exists(fileName), XDocument.Load(fileName), New XDocument(New XElement("configuration")))
 		End Sub
 
-		''' <summary>
-		''' Finds or creates the elements of the slash path, under the location element when given.
-		''' </summary>
+		' Finds or creates the elements of the slash path, under the location element when given.
 		Public Function GetSection(sectionPath As String, Optional location As String = Nothing) As ConfigurationSection
 			Dim parent = Document.Root
 			If location IsNot Nothing Then parent = Child(parent, "location", location)
 			For Each name In sectionPath.Split("/"c)
 				parent = Child(parent, name, Nothing)
 			Next
-			Return New ConfigurationSection(parent)
+			Return New ConfigurationSection With {.Element = parent}
 		End Function
 
 		Private Shared Function Child(parent As XElement, name As String, location As String) As XElement
@@ -106,16 +99,10 @@ Namespace Microsoft.Web.Administration
 
 	End Class
 
-	''' <summary>
-	''' An XML element whose default property reads and writes its attributes.
-	''' </summary>
+	' An XML element whose default property reads and writes its attributes.
 	Public Class ConfigurationElement
 
-		Friend ReadOnly Element As XElement
-
-		Friend Sub New(element As XElement)
-			Me.Element = element
-		End Sub
+		Friend Element As XElement
 
 		Default Public Property Item(name As String) As Object
 			Get
@@ -131,34 +118,22 @@ Namespace Microsoft.Web.Administration
 		End Function
 
 		Public Function GetCollection() As ConfigurationElementCollection
-			Return New ConfigurationElementCollection(Element)
+			Return New ConfigurationElementCollection With {.Element = Element}
 		End Function
 
 	End Class
 
 	Public Class ConfigurationSection : Inherits ConfigurationElement
-
-		Friend Sub New(element As XElement)
-			MyBase.New(element)
-		End Sub
-
 	End Class
 
-	''' <summary>
-	''' The "add" children of an element.
-	''' </summary>
 	Public Class ConfigurationElementCollection : Inherits ConfigurationElement
 
-		Friend Sub New(element As XElement)
-			MyBase.New(element)
-		End Sub
-
 		Public Function GetEnumerator() As IEnumerator(Of ConfigurationElement)
-			Return Element.Elements("add").Select(Function(e) New ConfigurationElement(e)).GetEnumerator()
+			Return Element.<add>.Select(Function(e) New ConfigurationElement With {.Element = e}).GetEnumerator()
 		End Function
 
 		Public Function CreateElement(name As String) As ConfigurationElement
-			Return New ConfigurationElement(New XElement(name))
+			Return New ConfigurationElement With {.Element = New XElement(name)}
 		End Function
 
 		Public Sub Add(element As ConfigurationElement)

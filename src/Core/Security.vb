@@ -55,9 +55,6 @@ Namespace Global.ProspectDirector.Core.Security
 			Return CoreSession.Current.Query("SELECT 1 FROM Identity WHERE Email = @0", email).Count > 0
 		End Function
 
-		''' <summary>
-		''' Inserts the account when it is new, then stores every field.
-		''' </summary>
 		Public Sub Persist()
 			Dim session = CoreSession.Current
 			If ID = 0 Then ID = session.Query("INSERT INTO Identity (Name) VALUES (@0) RETURNING ID", Name)(0)(0)
@@ -69,9 +66,7 @@ Namespace Global.ProspectDirector.Core.Security
 
 			Friend PasswordHash As String
 
-			''' <summary>
-			''' Keeps a salted PBKDF2 hash of the password, never the password itself.
-			''' </summary>
+			' A salted PBKDF2 hash; the password itself is never kept.
 			Public Sub SetPassword(password As String)
 				Dim salt = RandomNumberGenerator.GetBytes(16)
 				Dim hash = Rfc2898DeriveBytes.Pbkdf2(password, salt, 100000, HashAlgorithmName.SHA256, 32)
@@ -102,9 +97,6 @@ Namespace Global.ProspectDirector.Core.Security
 
 			Friend Group As Group
 
-			''' <summary>
-			''' Saves the membership; a member already in the group stays once.
-			''' </summary>
 			Public Sub Add(member As Identity)
 				CoreSession.Current.Execute("INSERT OR IGNORE INTO GroupMember (GroupID, MemberID) VALUES (@0, @1)", Group.ID, member.ID)
 			End Sub

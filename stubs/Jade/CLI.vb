@@ -4,9 +4,7 @@ Imports System.Text.RegularExpressions
 
 Namespace Jade.Core.CLI
 
-	''' <summary>
-	''' A command error; the message is formatted only when args are given.
-	''' </summary>
+	' A command error; the message is formatted only when args are given.
 	Public Class CommandException : Inherits Exception
 
 		Public Sub New(message As String, ParamArray args() As Object)
@@ -15,9 +13,7 @@ Namespace Jade.Core.CLI
 
 	End Class
 
-	''' <summary>
-	''' Splits the words into options (/name or /name:value) and positional words.
-	''' </summary>
+	' Splits the words into options (/name or /name:value) and positional words.
 	Public Class YACLParser
 
 		Private ReadOnly Options As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
@@ -73,10 +69,7 @@ Namespace Jade.Core.CLI
 
 	End Class
 
-	''' <summary>
-	''' A node of the command tree: it routes the next positional word to a subcommand, or runs
-	''' Init and Execute when it has none.
-	''' </summary>
+	' A node of the command tree: it routes the next positional word to a subcommand, or runs Init and Execute when it has none.
 	Public MustInherit Class Command
 
 		Private ReadOnly Commands As New Dictionary(Of String, Command)(StringComparer.OrdinalIgnoreCase)
@@ -118,9 +111,7 @@ Namespace Jade.Core.CLI
 		Protected Overridable Sub Execute(clp As YACLParser)
 		End Sub
 
-		''' <summary>
-		''' Writes the prompt and reads a line; a required answer is asked again while blank.
-		''' </summary>
+		' Writes the prompt and reads a line; a required answer is asked again while blank.
 		Public Shared Function ReadLine(required As Boolean, prompt As String, ParamArray args() As Object) As String
 			Do
 				Console.Write(prompt, args)

@@ -6,9 +6,7 @@ Imports Microsoft.Data.Sqlite
 
 Namespace Jade.Data
 
-	''' <summary>
-	''' Opens the database, applies Schema.sql and is Current until disposed.
-	''' </summary>
+	' Opens the database, applies Schema.sql and is Current until disposed.
 	Public Class CoreSession : Implements IDisposable
 
 		Public Shared Property ConnectionString As String = "Data Source=" & If(Environment.GetEnvironmentVariable("PD_DATABASE"), "pdsec.db")
@@ -23,18 +21,13 @@ Namespace Jade.Data
 			Current = Me
 		End Sub
 
-		''' <summary>
-		''' Runs the SQL with values bound to @0, @1 and so on; returns the rows changed.
-		''' </summary>
+		' Execute and Query bind the values to @0, @1 and so on; Query gives NULL as Nothing.
 		Public Function Execute(sql As String, ParamArray values() As Object) As Integer
 			Using command = Prepare(sql, values)
 				Return command.ExecuteNonQuery()
 			End Using
 		End Function
 
-		''' <summary>
-		''' Runs the SQL with values bound to @0, @1 and so on; returns the rows, NULL as Nothing.
-		''' </summary>
 		Public Function Query(sql As String, ParamArray values() As Object) As List(Of Object())
 			Dim rows = New List(Of Object())
 			Using command = Prepare(sql, values), reader = command.ExecuteReader()
@@ -66,10 +59,7 @@ Namespace Jade.Data
 
 	End Class
 
-	''' <summary>
-	''' A transaction on the current session: committed at Dispose, rolled back where an exception
-	''' is in flight.
-	''' </summary>
+	' A transaction on the current session: committed at Dispose, rolled back where an exception is in flight.
 	Public Class CoreTransaction : Implements IDisposable
 
 		Private ReadOnly Session As CoreSession = CoreSession.Current
