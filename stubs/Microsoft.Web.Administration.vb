@@ -5,7 +5,8 @@ Imports System.IO
 
 Namespace Microsoft.Web.Administration
 
-	' Opens the applicationHost.config named by IIS_APPHOST_CONFIG (else the current folder's); every file it opens is written at CommitChanges and not before.
+	' Opens the applicationHost.config named by IIS_APPHOST_CONFIG (else the current folder's);
+	' every file it opens is written at CommitChanges and not before.
 	Public Class ServerManager : Implements IDisposable
 
 		Private ReadOnly Opened As New List(Of Configuration)

@@ -69,7 +69,8 @@ Namespace Jade.Core.CLI
 
 	End Class
 
-	' A node of the command tree: it routes the next positional word to a subcommand, or runs Init and Execute when it has none.
+	' A node of the command tree: it routes the next positional word to a subcommand, or runs
+	' Init and Execute when it has none.
 	Public MustInherit Class Command
 
 		Private ReadOnly Commands As New Dictionary(Of String, Command)(StringComparer.OrdinalIgnoreCase)

@@ -59,7 +59,8 @@ Namespace Jade.Data
 
 	End Class
 
-	' A transaction on the current session: committed at Dispose, rolled back where an exception is in flight.
+	' A transaction on the current session: committed at Dispose, rolled back where an exception
+	' is in flight.
 	Public Class CoreTransaction : Implements IDisposable
 
 		Private ReadOnly Session As CoreSession = CoreSession.Current
