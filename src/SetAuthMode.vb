@@ -184,24 +184,24 @@ Friend NotInheritable Class SetAuthMode : Inherits CommandBase
 	Private Sub SetWebServerAuth(server As ServerManager)
 
 		' Get the root web server configuration
-		Dim whc = server.GetApplicationHostConfiguration()
+		Dim hostConfig = server.GetApplicationHostConfiguration()
 
 		' Location path for the host config, e.g. "Default Web Site/pd".
 		Dim path = SiteName + "/" + AppName
 		If IsLocal OrElse IsAzureAD Then
 			' An empty anonymous userName makes IIS run anonymous requests as the application pool
 			' identity.
-			Dim anonymAuthSection = whc.GetSection("system.webServer/security/authentication/anonymousAuthentication", path)
+			Dim anonymAuthSection = hostConfig.GetSection("system.webServer/security/authentication/anonymousAuthentication", path)
 			anonymAuthSection("userName") = String.Empty
 		End If
 
 		' Enable/Disable anonymous auth
-		Dim anonymousAuthSection = whc.GetSection("system.webServer/security/authentication/anonymousAuthentication", path)
+		Dim anonymousAuthSection = hostConfig.GetSection("system.webServer/security/authentication/anonymousAuthentication", path)
 		' Anonymous and Windows authentication are always set opposite, so exactly one is enabled.
 		anonymousAuthSection("enabled") = (IsLocal OrElse IsAzureAD)
 
 		' Enable/Disable Windows auth
-		Dim windowsAuthSection = whc.GetSection("system.webServer/security/authentication/windowsAuthentication", path)
+		Dim windowsAuthSection = hostConfig.GetSection("system.webServer/security/authentication/windowsAuthentication", path)
 		windowsAuthSection("enabled") = IsWindows
 
 	End Sub
